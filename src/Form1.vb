@@ -63,6 +63,8 @@ Public Class Form1
                         ' according to argument 5.
                         PrintV3()
                     Case "V4"
+                        ' V4 exports the balance sheet to PDF under C:\SC\ when that folder exists.
+                        PrintV4()
                 End Select
 
             Case Else
