@@ -22,7 +22,7 @@ Public Enum LlBoxType
 End Enum
 
 Public Class ListLabel
-    Public Const UserAbortMessage As String = "User aborted - The user aborted the current action."
+    Private Const UserAbortMessage As String = "User aborted - The user aborted the current action."
 
     Private dataSet As DataSet
     Private rootTable As String

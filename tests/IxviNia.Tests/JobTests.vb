@@ -134,15 +134,20 @@ Public Class JobTests
         Next
     End Sub
 
+    ''' <summary>Runs -P -V4 with C:\SC\ and both project files present in the working folder.</summary>
+    Private Sub ExportIntoScFolder()
+        Directory.CreateDirectory(Path.Combine(folder, "C:\SC\"))
+        File.WriteAllText(Path.Combine(folder, "C:\Ixvinia\TestBilan.lst"), "")
+        File.WriteAllText(Path.Combine(folder, "bilan.lst"), "")
+        Ends(Start("bilan.xml bilan.lst -P -V4 x False"))
+    End Sub
+
     <Fact>
     Public Sub PdfExportWritesBothFilesOnlyWhenTheFolderExists()
         Ends(Start("bilan.xml bilan.lst -P -V4 x False"))
         Assert.Equal(New String() {Path.Combine(folder, "bilan.xml")}, Directory.GetFileSystemEntries(folder))
 
-        Directory.CreateDirectory(Path.Combine(folder, "C:\SC\"))
-        File.WriteAllText(Path.Combine(folder, "C:\Ixvinia\TestBilan.lst"), "")
-        File.WriteAllText(Path.Combine(folder, "bilan.lst"), "")
-        Ends(Start("bilan.xml bilan.lst -P -V4 x False"))
+        ExportIntoScFolder()
         Assert.Contains(Company, File.ReadAllText(Path.Combine(folder, "C:\SC\", "Bilan_01.pdf")))
         Assert.Contains(Company, File.ReadAllText(Path.Combine(folder, "C:\SC", "Bilan.pdf")))
     End Sub
@@ -151,10 +156,7 @@ Public Class JobTests
     Public Sub ExportWithoutProfitPerteSectionHasNoProfiPerteRows()
         Dim export As String = File.ReadAllText(Path.Combine(folder, "bilan.xml"))
         File.WriteAllText(Path.Combine(folder, "bilan.xml"), Text.RegularExpressions.Regex.Replace(export, "<ProfitPerte>.*?</ProfitPerte>\s*", "", Text.RegularExpressions.RegexOptions.Singleline))
-        Directory.CreateDirectory(Path.Combine(folder, "C:\SC\"))
-        File.WriteAllText(Path.Combine(folder, "C:\Ixvinia\TestBilan.lst"), "")
-        File.WriteAllText(Path.Combine(folder, "bilan.lst"), "")
-        Ends(Start("bilan.xml bilan.lst -P -V4 x False"))
+        ExportIntoScFolder()
         Dim report As String() = File.ReadAllLines(Path.Combine(folder, "C:\SC\", "Bilan_01.pdf"))
         Assert.DoesNotContain("ProfiPerte", report)
         Assert.Contains("ProfiPerteDetail", report)
