@@ -445,29 +445,35 @@ Public Class Form1
                 MsgBox("Erreur : " + ex.Message, MsgBoxStyle.Exclamation, "Erreur List & Labels")
             End If
         End Try
-        Close()
 
         ' A fresh ListLabel instance is used, so the earlier binding and options are not reused.
-        ll = New ListLabel
-        ll.LicensingInfo = "<LICENSING_INFO>"
-        ll.AdvancedDataBinding = True
-        ll.AutoMasterMode = LlAutoMasterMode.AsFields
-        ll.SetDataBinding(ds, "Bilan")
-        If My.Computer.FileSystem.DirectoryExists(strPathExport) Then
-            ll.AutoProjectType = LlProject.List
-            ' This export uses the project file from argument 2, unlike the fixed project path of
-            ' the first export.
-            ll.AutoProjectFile = strDesign
-            ll.AutoDestination = LlPrintMode.Export
-            ll.ExportOptions.Clear()
-            ll.ExportOptions.Add("Export.Target", "PDF")
-            ll.ExportOptions.Add("Export.File", "Bilan.pdf")
-            ll.ExportOptions.Add("Export.Path", "C:\SC")
-            ll.ExportOptions.Add("Export.Quiet", "1")
-            ll.AutoShowPrintOptions = False
-            ll.AutoShowSelectFile = False
-            ll.Print()
-        End If
+        Try
+            ll = New ListLabel
+            ll.LicensingInfo = "<LICENSING_INFO>"
+            ll.AdvancedDataBinding = True
+            ll.AutoMasterMode = LlAutoMasterMode.AsFields
+            ll.SetDataBinding(ds, "Bilan")
+            If My.Computer.FileSystem.DirectoryExists(strPathExport) Then
+                ll.AutoProjectType = LlProject.List
+                ' This export uses the project file from argument 2, unlike the fixed project path of
+                ' the first export.
+                ll.AutoProjectFile = strDesign
+                ll.AutoDestination = LlPrintMode.Export
+                ll.ExportOptions.Clear()
+                ll.ExportOptions.Add("Export.Target", "PDF")
+                ll.ExportOptions.Add("Export.File", "Bilan.pdf")
+                ll.ExportOptions.Add("Export.Path", "C:\SC")
+                ll.ExportOptions.Add("Export.Quiet", "1")
+                ll.AutoShowPrintOptions = False
+                ll.AutoShowSelectFile = False
+                ll.Print()
+            End If
+        Catch ex As Exception
+            If ex.Message <> "User aborted - The user aborted the current action." Then
+                MsgBox("Erreur : " + ex.Message, MsgBoxStyle.Exclamation, "Erreur List & Labels")
+            End If
+        End Try
+        Close()
     End Sub
     ''' <summary>
     ''' Builds the Bilan header table, the parent of every other table. It produces one output row
