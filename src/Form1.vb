@@ -432,7 +432,7 @@ Public Class Form1
                 ll.AutoDestination = LlPrintMode.Export
                 ll.ExportOptions.Add("Export.Target", "pdf")
                 ll.ExportOptions.Add("Export.File", "Bilan_01.pdf")
-                ll.ExportOptions.Add("Export.Path", "C:\SC\")
+                ll.ExportOptions.Add("Export.Path", strPathExport)
                 ' Quiet set to "1" suppresses the export dialogs, so no user input is needed. Path
                 ' and File together name the output file.
                 ll.ExportOptions.Add("Export.Quiet", "1")
